@@ -120,7 +120,8 @@ Public Class Form1
 	''' ID, names and address, so every entry in a run that falls back here shares that one
 	''' instance.
 	''' </summary>
-	Private Function Uzyj_KNT_Nieokreslony(ByVal rKontrahent_KNT As CDNHeal.Kontrahent, ByVal pom_tab_TraNag_row) As CDNHeal.Kontrahent
+	Private Function Uzyj_KNT_Nieokreslony(ByVal rKontrahent_KNT As CDNHeal.Kontrahent, ByVal pom_tab_TraNag_row As DataRow) As CDNHeal.Kontrahent
+		If IsNothing(pom_NIEOKRESLONY) Then pom_NIEOKRESLONY = JK_OPT_Uzyj_KNT_Nieokreslony(False, "", "", "", "", "", "")
 		rKontrahent_KNT = pom_NIEOKRESLONY
 		' Reads c_nip, not v_nip, and strips only spaces and dashes.
 		rKontrahent_KNT.NipE = (pom_tab_TraNag_row("c_nip")).ToString.Replace(" ", "").Replace("-", "").Trim

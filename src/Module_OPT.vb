@@ -135,11 +135,11 @@ Module Module_OPT
                     Serwer_Baza_Akronim = Bazy(0)
                 Else
                     ' Removes every "CDN_" in the stored value, so "CDN_Firma" becomes "Firma".
-                    Serwer_Baza_Akronim = Replace(Rejestr_Odczytaj("Serwer_Baza_Akronim", False), "CDN_", "")
+                    Serwer_Baza_Akronim = Strings.Replace(Rejestr_Odczytaj("Serwer_Baza_Akronim", False), "CDN_", "")
 
                 End If
             Else
-                Serwer_Baza_Akronim = Replace(Rejestr_Odczytaj("Serwer_Baza_Akronim", False), "CDN_", "")
+                Serwer_Baza_Akronim = Strings.Replace(Rejestr_Odczytaj("Serwer_Baza_Akronim", False), "CDN_", "")
 
             End If
             Rejestr_Odczytaj_Sciezka_Optima()
