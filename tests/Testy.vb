@@ -5,7 +5,12 @@ Public Class Testy
 
     ' Form1 as the program creates it, with the settings saved on a copy of the sample company.
     Private Function Nowy_Form1() As Form1
-        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\JK\" & Application.ProductName, False)
+        ' The test host has no entry assembly, so Application.ProductName in the library names the library.
+        Using k = Microsoft.Win32.Registry.CurrentUser.CreateSubKey("Software\JK\JK_Bibliotekax_4")
+            For Each n In k.GetValueNames
+                k.DeleteValue(n)
+            Next
+        End Using
         Katalog = IO.Directory.CreateDirectory(IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid.ToString)).FullName
         IO.File.Copy(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Firma_Demo.xml"), IO.Path.Combine(Katalog, "Firma_Test.xml"))
         Rejestr_Zapisz("Serwer_Baza_Akronim", "Firma_Test", False)
