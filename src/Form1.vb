@@ -212,22 +212,25 @@ Public Class Form1
 
                 ' In the demo version only the first 10 rows are read.
                 Dim Query1 As String = "SELECT " & IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, " TOP  10 ", "") & " * FROM [" & OpenFileDialog1.SafeFileName.Replace(".csv.csv", ".csv") & "]"
-                Dim Connection_Baza1 As New OleDb.OleDbConnection(ConStr2)
-                Connection_Baza1.Open()
+                Using Connection_Baza1 As New OleDb.OleDbConnection(ConStr2)
+                    Connection_Baza1.Open()
 
-                Dim Cmd1 As OleDb.OleDbCommand = New OleDb.OleDbCommand(Query1, Connection_Baza1)
-                ' Define ADO.NET data provider classes.
-                    Dim Adapter1 As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(Cmd1)
+                    Using Cmd1 As OleDb.OleDbCommand = New OleDb.OleDbCommand(Query1, Connection_Baza1)
+                        ' Define ADO.NET data provider classes.
+                        Using Adapter1 As OleDb.OleDbDataAdapter = New OleDb.OleDbDataAdapter(Cmd1)
 
-                    ' Fill the DataTable from CSV data.
+                            ' Fill the DataTable from CSV data.
 
-                Adapter1.Fill(_DataTable)
+                            Adapter1.Fill(_DataTable)
 
-                ' Clean up objects.
-                Adapter1.Dispose()
-                Cmd1.Dispose()
-                Connection_Baza1.Close()
-                Connection_Baza1.Dispose()
+                            ' Clean up objects.
+                            Adapter1.Dispose()
+                            Cmd1.Dispose()
+                            Connection_Baza1.Close()
+                            Connection_Baza1.Dispose()
+                        End Using
+                    End Using
+                End Using
 
 
                 Button_Zapisz.Text = "Rozpocznij import, liczba faktur + paragonów: " & _DataTable.Rows.Count
@@ -392,61 +395,68 @@ Public Class Form1
                 TSL_Status.Text = "(" & licznik & " z " & pam_ilr & " ) Generuję zapisy VAT dla kontrahenta: " & vbCrLf & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(row("vendor"), "").ToString.Trim
                 TS_Lewy.Refresh()
                 My.Application.DoEvents()
-
-                ' Sums over all receipt rows, with blank cells counted as 0. Swapping "." for ","
-                ' lets CDbl read "12.50" as 12.5 when the current culture uses a decimal comma.
-                _VAT_Paragony += CDbl(IIf((row("cena_netto") & "").ToString.Replace(".", ",").Trim = "", 0, (row("cena_netto") & "").ToString.Replace(".", ",").Trim))
-                _VAT_Paragony_VAT += CDbl(IIf((row("tax_amount") & "").ToString.Replace(".", ",").Trim = "", 0, (row("tax_amount") & "").ToString.Replace(".", ",").Trim))
             Next
 
             Try
+                ' One entry a month of the tax point, with one element a VAT rate.
+                For Each tablea_miesiac As DataRow() In tablea.GroupBy(Function(r) Format(CDate(r("tax_point_date")), "yyyy-MM")).Select(Function(g) g.ToArray)
+
+                    JK_OPT_Sesja = JK_OPT_Login.CreateSession
+
+                    Dim _VAT_KNT As CDNRVAT.VATClass = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
+                    '##################################################
+                    Dim _Kontrahent_KNT = Dodaj_KNT(tablea_miesiac(0))
+                    ' Last day of the tax point's month: the 14th of a 30-day month gives the 30th.
+                    ' Only year and month are shown. This renames the shared !NIEOKREŚLONY! object.
+                    _Kontrahent_KNT.Nazwa1 = "Paragony z " & Format((CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
+                    _Kontrahent_KNT.Nazwa2 = ""
+                    _Kontrahent_KNT.Nazwa3 = ""
+                    _Kontrahent_KNT.Adres2 = ""
+                    _VAT_KNT.Podmiot = _Kontrahent_KNT
+                    _VAT_KNT.NipE = _Kontrahent_KNT.NipE
+                    _VAT_KNT.Dokument = "Paragony z " & Format((CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
+                    _VAT_KNT.JPK_FA = 1
 
 
-                JK_OPT_Sesja = JK_OPT_Login.CreateSession
+                    Try
+                        _VAT_KNT.Kategoria = JK_OPT_Sesja.CreateObject("CDN.Kategorie").Item("Kat_KodOgolny='" & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tablea_miesiac(0)("Location").ToString.Replace(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Wycinaj z lokalizacji", False), ""), "").ToString.Trim.Replace("'", "''") & "'")
+                    Catch ex As Exception
 
-                Dim _VAT_KNT As CDNRVAT.VATClass = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
-                '##################################################
-                Dim _Kontrahent_KNT = Dodaj_KNT(tablea(0))
-                ' Last day of the tax point's month: the 14th of a 30-day month gives the 30th.
-                ' Only year and month are shown. This renames the shared !NIEOKREŚLONY! object.
-                _Kontrahent_KNT.Nazwa1 = "Paragony z " & Format((CDate(Format((CDate(tablea(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
-                _Kontrahent_KNT.Nazwa2 = ""
-                _Kontrahent_KNT.Nazwa3 = ""
-                _Kontrahent_KNT.Adres2 = ""
-                _VAT_KNT.Podmiot = _Kontrahent_KNT
-                _VAT_KNT.NipE = _Kontrahent_KNT.NipE
-                _VAT_KNT.Dokument = "Paragony z " & Format((CDate(Format((CDate(tablea(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
-                _VAT_KNT.JPK_FA = 1
+                    End Try
 
+                    _VAT_KNT.KategoriaOpis = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tablea_miesiac(0)("Location"), "").ToString.Trim
 
-                Try
-                    _VAT_KNT.Kategoria = JK_OPT_Sesja.CreateObject("CDN.Kategorie").Item("Kat_KodOgolny='" & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tablea(0)("Location").ToString.Replace(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Wycinaj z lokalizacji", False), ""), "").ToString.Trim.Replace("'", "''") & "'")
-                Catch ex As Exception
-
-                End Try
-
-                _VAT_KNT.KategoriaOpis = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tablea(0)("Location"), "").ToString.Trim
-
-                _VAT_KNT.Typ = 2
-                _VAT_KNT.Rejestr = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Podrejestr", False).ToString.Trim
-                _VAT_KNT.DataZap = CDate(Format((CDate(tablea(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                _VAT_KNT.DataOpe = CDate(Format((CDate(tablea(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                _VAT_KNT.DataWys = CDate(Format((CDate(tablea(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                _VAT_KNT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
+                    _VAT_KNT.Typ = 2
+                    _VAT_KNT.Rejestr = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Podrejestr", False).ToString.Trim
+                    _VAT_KNT.DataZap = CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                    _VAT_KNT.DataOpe = CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                    _VAT_KNT.DataWys = CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                    _VAT_KNT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
 
 
-                Dim pom_VAT_ELM As CDNRVAT.VATElement
+                    Dim pom_VAT_ELM As CDNRVAT.VATElement
 
 
-                '##################################################3
-                pom_VAT_ELM = _VAT_KNT.Elementy.AddNew
-                pom_VAT_ELM.Stawka = CDbl(IIf((tablea(0)("tax_rate") & "").ToString.Replace(".", ",").Trim = "", 0, (tablea(0)("tax_rate") & "").ToString.Replace(".", ",").Trim)) * 100
-                pom_VAT_ELM.Odliczenia = 1
-                pom_VAT_ELM.RodzajZakupu = 4
+                    '##################################################3
+                    For Each stawka In tablea_miesiac.GroupBy(Function(r) CDbl(IIf((r("tax_rate") & "").ToString.Replace(".", ",").Trim = "", 0, (r("tax_rate") & "").ToString.Replace(".", ",").Trim)))
+                        _VAT_Paragony = 0
+                        _VAT_Paragony_VAT = 0
+                        For Each row As DataRow In stawka
+                            ' Sums the rows at this rate, with blank cells counted as 0. Swapping "." for ","
+                            ' lets CDbl read "12.50" as 12.5 when the current culture uses a decimal comma.
+                            _VAT_Paragony += CDbl(IIf((row("cena_netto") & "").ToString.Replace(".", ",").Trim = "", 0, (row("cena_netto") & "").ToString.Replace(".", ",").Trim))
+                            _VAT_Paragony_VAT += CDbl(IIf((row("tax_amount") & "").ToString.Replace(".", ",").Trim = "", 0, (row("tax_amount") & "").ToString.Replace(".", ",").Trim))
+                        Next
+                        pom_VAT_ELM = _VAT_KNT.Elementy.AddNew
+                        pom_VAT_ELM.Stawka = stawka.Key * 100
+                        pom_VAT_ELM.Odliczenia = 1
+                        pom_VAT_ELM.RodzajZakupu = 4
 
-                pom_VAT_ELM.Netto = _VAT_Paragony
-                pom_VAT_ELM.VAT = _VAT_Paragony_VAT
-                JK_OPT_Sesja.Save()
+                        pom_VAT_ELM.Netto = _VAT_Paragony
+                        pom_VAT_ELM.VAT = _VAT_Paragony_VAT
+                    Next
+                    JK_OPT_Sesja.Save()
+                Next
             Catch ex As Exception
                 If Not IsNothing(ex.InnerException) Then
                     JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("#CBłąd generowania zapisu VAT! " & vbNewLine & ex.Message & vbNewLine & ex.InnerException.Message, False)

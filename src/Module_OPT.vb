@@ -347,7 +347,7 @@ Module Module_OPT
                     If Kontrehent_Teraz.NumerNIP.SprawdzNIP("", NIP) = 0 Then
                         Form_Status_Dodaj_Opis("#PBłędny NIP: " & NIP & " !|Akronimem kontrahenta będzie: !NIEOKREŚLONY!", False)
                         NIP = ""
-                        Kontrehent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
+                        Kontrehent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
                     Else
                         ' The acronym is set to the tax ID because the saved record is read back
                         ' below by Knt_Kod equal to the acronym.

@@ -1,7 +1,7 @@
 ' Stand-in for the Jet text driver (Mono has no OleDb): SELECT [TOP n] * FROM [file] on a UTF-8 CSV
 ' file in the Data Source folder; header row = column names, every value text, empty = DBNull.
 Namespace OleDb
-	Public Class OleDbConnection
+	Public Class OleDbConnection : Implements IDisposable
 		Friend Folder As String
 
 		Public Sub New(Polaczenie As String)
@@ -16,11 +16,11 @@ Namespace OleDb
 		Public Sub Close()
 		End Sub
 
-		Public Sub Dispose()
+		Public Sub Dispose() Implements IDisposable.Dispose
 		End Sub
 	End Class
 
-	Public Class OleDbCommand
+	Public Class OleDbCommand : Implements IDisposable
 		Friend Zapytanie As String, Polaczenie As OleDbConnection
 
 		Public Sub New(_Zapytanie As String, _Polaczenie As OleDbConnection)
@@ -28,18 +28,18 @@ Namespace OleDb
 			Polaczenie = _Polaczenie
 		End Sub
 
-		Public Sub Dispose()
+		Public Sub Dispose() Implements IDisposable.Dispose
 		End Sub
 	End Class
 
-	Public Class OleDbDataAdapter
+	Public Class OleDbDataAdapter : Implements IDisposable
 		Private Polecenie As OleDbCommand
 
 		Public Sub New(_Polecenie As OleDbCommand)
 			Polecenie = _Polecenie
 		End Sub
 
-		Public Sub Dispose()
+		Public Sub Dispose() Implements IDisposable.Dispose
 		End Sub
 
 		Public Function Fill(Tabela As DataTable) As Integer

@@ -126,20 +126,24 @@ Public Class Testy
         End Using
     End Sub
 
-    <Fact> Sub Paragony_bez_NIP_w_jednym_zapisie_z_konca_miesiaca()
+    <Fact> Sub Paragony_bez_NIP_w_zapisie_miesiaca_po_stawkach()
         Using f = Nowy_Form1()
             CType(f.Controls("CheckBox_GrupujParagon"), CheckBox).Checked = True
             Wczytaj(f, Csv("FV/1,2024-02-10,Bistro,1234563218,,,,,Warszawa,0.23,100.00,23.00",
                            "P/1,2024-02-10,Klient,,,,,,Warszawa,0.08,10.00,0.80",
-                           "P/2,2024-02-20,Klient,,,,,,Warszawa,0.08,20.50,1.64"))
+                           "P/2,2024-02-20,Klient,,,,,,Warszawa,0.08,20.50,1.64",
+                           "P/3,2024-02-21,Klient,,,,,,Warszawa,0.23,10.00,2.30",
+                           "P/4,2024-03-01,Klient,,,,,,Warszawa,0.08,5.00,0.40"))
             Zaloguj()
             Dim n As Integer
             f.Dodaj_Vat(n)
             f.Dodaj_VatPA(n)
             Dim v = Tabela("RejestryVat"), e = Tabela("ElementyVat")
-            Assert.Equal({"FV/1", "Paragony z 2024-02"}, {v(0)("VaN_Dokument"), v(1)("VaN_Dokument")})
-            Assert.Equal({"2024-02-29", "Paragony z 2024-02", "30.5", "2.44"}, {v(1)("VaN_DataZap"), v(1)("VaN_PodmiotNazwa"), e(1)("VaT_Netto"), e(1)("VaT_VAT")})
-            Assert.Equal(3, n)
+            Assert.Equal({"FV/1", "Paragony z 2024-02", "Paragony z 2024-03"}, v.Cast(Of DataRow).Select(Function(r) r("VaN_Dokument")))
+            Assert.Equal({"2024-02-29", "Paragony z 2024-02", "2024-03-31"}, {v(1)("VaN_DataZap"), v(1)("VaN_PodmiotNazwa"), v(2)("VaN_DataZap")})
+            ' One element a rate in each month's entry.
+            Assert.Equal({"8 30.5 2.44", "23 10 2.3", "8 5 0.4"}, e.Cast(Of DataRow).Skip(1).Select(Function(r) r("VaT_Stawka") & " " & r("VaT_Netto") & " " & r("VaT_VAT")))
+            Assert.Equal(5, n)
         End Using
     End Sub
 
