@@ -160,12 +160,12 @@ Public Class Form1
 		End If
 	End Sub
 
-	Private Sub ComboBox1_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
+	Private Sub ComboBox_Bazy_Wielofirmowosc_SelectedIndexChanged(sender As Object, e As EventArgs) Handles ComboBox_Bazy_Wielofirmowosc.SelectedIndexChanged
         If JK_Bibliotekax_4.Module_JK_Licencja._Licencja_WersjaNr > 1 Then
-            Dim pomttt() As String = Me.ComboBox_Bazy_Wielofirmowosc.Text.Split(";")
-            ' The combo text must contain ";" with the database name after it, or pomttt(1)
+            Dim Bazy() As String = Me.ComboBox_Bazy_Wielofirmowosc.Text.Split(";")
+            ' The combo text must contain ";" with the database name after it, or Bazy(1)
             ' throws.
-            Dim connection_String As String = "Data Source=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer & ";Initial Catalog=" & pomttt(1) & ";" & IIf(JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Integrated_Security = True, "Integrated Security=True", "user id=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_User & ";password=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Haslo).ToString
+            Dim connection_String As String = "Data Source=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer & ";Initial Catalog=" & Bazy(1) & ";" & IIf(JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Integrated_Security = True, "Integrated Security=True", "user id=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_User & ";password=" & JK_Bibliotekax_4.Module_JK_Tabele._Serwer_Haslo).ToString
             Try
                 ' The previous connection is closed on a best-effort basis, and errors are
                 ' ignored.
@@ -253,16 +253,16 @@ Public Class Form1
 		If _DataTable.Rows.Count > 0 Then
 			Dim pam_ilr As Integer = _DataTable.Rows.Count
 			JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, "#C", "") & "Liczba dokumentów do przeniesienia: " & pam_ilr & IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, " - wersja DEMO przenosi max 10 dokumentów.", ""), False)
-			Dim tablea() As DataRow
+			Dim tabela() As DataRow
 			If CheckBox_GrupujParagon.Checked = True Then
 				' With grouping on, rows without v_nip are left to Dodaj_VatPA. A blank but
 				' non-null v_nip still comes through here and goes to Dodaj_KNT.
-				tablea = _DataTable.Select("not v_nip is null")
+				tabela = _DataTable.Select("not v_nip is null")
 			Else
-				tablea = _DataTable.Select()
+				tabela = _DataTable.Select()
 			End If
 			'######################################################
-			For Each row As DataRow In tablea
+			For Each row As DataRow In tabela
 				' ByRef so that receipt rows continue the numbering after the invoices. pam_ilr is
 				' always the total row count of the file.
 				licznik = licznik + 1
@@ -381,15 +381,15 @@ Public Class Form1
         If _DataTable.Rows.Count > 0 Then
             Dim pam_ilr As Integer = _DataTable.Rows.Count
             JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis(IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, "#C", "") & "Liczba dokumentów do przeniesienia: " & pam_ilr & IIf(JK_Bibliotekax_4.Module_JK_Licencja._Czy_Wersja_Demo, " - wersja DEMO przenosi max 10 dokumentów.", ""), False)
-            Dim tablea() As DataRow
+            Dim tabela() As DataRow
             If CheckBox_GrupujParagon.Checked = True Then
                 ' With grouping on, this takes exactly the rows Dodaj_Vat skipped (v_nip null), so
                 ' together the two passes cover every row once.
-                tablea = _DataTable.Select("v_nip is null")
+                tabela = _DataTable.Select("v_nip is null")
             Else
-                tablea = _DataTable.Select()
+                tabela = _DataTable.Select()
             End If
-            For Each row As DataRow In tablea
+            For Each row As DataRow In tabela
                 licznik = licznik + 1
                 JK_Bibliotekax_4.Module_Form_Status.Form_Status_Dodaj_Opis("(" & licznik & " z " & pam_ilr & " ) Generuję zapisy VAT dla kontrahenta: " & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(row("vendor"), "").ToString.Trim, False)
                 TSL_Status.Text = "(" & licznik & " z " & pam_ilr & " ) Generuję zapisy VAT dla kontrahenta: " & vbCrLf & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(row("vendor"), "").ToString.Trim
@@ -399,38 +399,38 @@ Public Class Form1
 
             Try
                 ' One entry a month of the tax point, with one element a VAT rate.
-                For Each tablea_miesiac As DataRow() In tablea.GroupBy(Function(r) Format(CDate(r("tax_point_date")), "yyyy-MM")).Select(Function(g) g.ToArray)
+                For Each tabela_miesiac As DataRow() In tabela.GroupBy(Function(r) Format(CDate(r("tax_point_date")), "yyyy-MM")).Select(Function(g) g.ToArray)
 
                     JK_OPT_Sesja = JK_OPT_Login.CreateSession
 
                     Dim _VAT_KNT As CDNRVAT.VATClass = JK_OPT_Sesja.CreateObject("CDN.RejestryVat").AddNew
                     '##################################################
-                    Dim _Kontrahent_KNT = Dodaj_KNT(tablea_miesiac(0))
+                    Dim _Kontrahent_KNT = Dodaj_KNT(tabela_miesiac(0))
                     ' Last day of the tax point's month: the 14th of a 30-day month gives the 30th.
                     ' Only year and month are shown. This renames the shared !NIEOKREŚLONY! object.
-                    _Kontrahent_KNT.Nazwa1 = "Paragony z " & Format((CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
+                    _Kontrahent_KNT.Nazwa1 = "Paragony z " & Format((CDate(Format((CDate(tabela_miesiac(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
                     _Kontrahent_KNT.Nazwa2 = ""
                     _Kontrahent_KNT.Nazwa3 = ""
                     _Kontrahent_KNT.Adres2 = ""
                     _VAT_KNT.Podmiot = _Kontrahent_KNT
                     _VAT_KNT.NipE = _Kontrahent_KNT.NipE
-                    _VAT_KNT.Dokument = "Paragony z " & Format((CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
+                    _VAT_KNT.Dokument = "Paragony z " & Format((CDate(Format((CDate(tabela_miesiac(0)("tax_point_date"))), "yyyy-MM-01"))).AddMonths(1).AddDays(-1), "yyyy-MM")
                     _VAT_KNT.JPK_FA = 1
 
 
                     Try
-                        _VAT_KNT.Kategoria = JK_OPT_Sesja.CreateObject("CDN.Kategorie").Item("Kat_KodOgolny='" & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tablea_miesiac(0)("Location").ToString.Replace(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Wycinaj z lokalizacji", False), ""), "").ToString.Trim.Replace("'", "''") & "'")
+                        _VAT_KNT.Kategoria = JK_OPT_Sesja.CreateObject("CDN.Kategorie").Item("Kat_KodOgolny='" & JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tabela_miesiac(0)("Location").ToString.Replace(JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Wycinaj z lokalizacji", False), ""), "").ToString.Trim.Replace("'", "''") & "'")
                     Catch ex As Exception
 
                     End Try
 
-                    _VAT_KNT.KategoriaOpis = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tablea_miesiac(0)("Location"), "").ToString.Trim
+                    _VAT_KNT.KategoriaOpis = JK_Bibliotekax_4.Module_JK_Funkcje.JK_Null(tabela_miesiac(0)("Location"), "").ToString.Trim
 
                     _VAT_KNT.Typ = 2
                     _VAT_KNT.Rejestr = JK_Bibliotekax_4.JK_Rejestry.Rejestr_Odczytaj("Podrejestr", False).ToString.Trim
-                    _VAT_KNT.DataZap = CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                    _VAT_KNT.DataOpe = CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
-                    _VAT_KNT.DataWys = CDate(Format((CDate(tablea_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                    _VAT_KNT.DataZap = CDate(Format((CDate(tabela_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                    _VAT_KNT.DataOpe = CDate(Format((CDate(tabela_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
+                    _VAT_KNT.DataWys = CDate(Format((CDate(tabela_miesiac(0)("tax_point_date"))), "yyyy-MM-01")).AddMonths(1).AddDays(-1)
                     _VAT_KNT.FormaPlatnosci = JK_OPT_Sesja.CreateObject("CDN.FormyPlatnosci").Item("FPl_Nazwa='przelew'")
 
 
@@ -438,7 +438,7 @@ Public Class Form1
 
 
                     '##################################################3
-                    For Each stawka In tablea_miesiac.GroupBy(Function(r) CDbl(IIf((r("tax_rate") & "").ToString.Replace(".", ",").Trim = "", 0, (r("tax_rate") & "").ToString.Replace(".", ",").Trim)))
+                    For Each stawka In tabela_miesiac.GroupBy(Function(r) CDbl(IIf((r("tax_rate") & "").ToString.Replace(".", ",").Trim = "", 0, (r("tax_rate") & "").ToString.Replace(".", ",").Trim)))
                         _VAT_Paragony = 0
                         _VAT_Paragony_VAT = 0
                         For Each row As DataRow In stawka
