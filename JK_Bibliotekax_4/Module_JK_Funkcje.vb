@@ -12,7 +12,7 @@ Public Module Module_JK_Funkcje
         Return System.Text.Encoding.UTF8.GetString(ProtectedData.Unprotect(Convert.FromBase64String(Tekst), Entropia, DataProtectionScope.CurrentUser))
     End Function
 
-    Public Sub oo()
+    Public Sub Form_Status_Dodaj_Blad()
         Form_Status_Dodaj_Opis("#C" & Err.Description, False)
     End Sub
 End Module

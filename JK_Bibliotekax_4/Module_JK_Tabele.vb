@@ -30,7 +30,7 @@ Public Module Module_JK_Tabele
                 Connection_Baza.Open()
                 Tabela_WykonajPolecenie_Baza_Command = New SqlClient.SqlCommand With {.Connection = Connection_Baza, .CommandTimeout = 15, .CommandType = CommandType.Text}
             Catch ex As Exception
-                oo()
+                Form_Status_Dodaj_Blad()
                 OK = False
             End Try
         End If
@@ -47,7 +47,7 @@ Public Module Module_JK_Tabele
         End Using
     End Function
 
-    Public Sub Tabeal_STAT()
+    Public Sub Tabela_STAT()
         _Serwer_Baza = Connection_Baza.Database
     End Sub
 End Module

@@ -180,7 +180,7 @@ Public Class Form1
             JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command.CommandTimeout = 15
             JK_Bibliotekax_4.Module_JK_Tabele.Tabela_WykonajPolecenie_Baza_Command.CommandType = CommandType.Text
 
-            JK_Bibliotekax_4.Module_JK_Tabele.Tabeal_STAT()
+            JK_Bibliotekax_4.Module_JK_Tabele.Tabela_STAT()
         End If
 	End Sub
 

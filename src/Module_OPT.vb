@@ -103,7 +103,7 @@ Module Module_OPT
             
 
         Catch ex As Exception
-            oo()
+            Form_Status_Dodaj_Blad()
         End Try
     End Sub
 
