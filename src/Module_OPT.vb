@@ -39,9 +39,8 @@ Module Module_OPT
             If (_Licencja_WersjaNr > 1) Then
                 _Form.TS_Srodkowy.Visible = True
                 _Form.TS_Srodkowy.Items.Add("", My.Resources.KONFIGURACJA_16x16)
-                Dim b1 As New ToolStripButton
                 ' Assumes the strip held no items before, so the button just added is at index 0.
-                b1 = _Form.TS_Srodkowy.Items(0)
+                Dim b1 As ToolStripButton = _Form.TS_Srodkowy.Items(0)
                 AddHandler b1.Click, AddressOf JK_Licencje_Baz
                 _Form.TS_Srodkowy.Items(0).Name = "Konfig"
             End If
@@ -284,53 +283,51 @@ Module Module_OPT
     ''' address, so a reference kept from an earlier call shows the values of the latest call.
     ''' </summary>
     Public Function JK_OPT_Uzyj_KNT_Nieokreslony(ByVal _czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
-        Dim Kontrehent_Teraz
+        Dim Kontrahent_Teraz
         ' The generic customer is read once, by code !NIEOKREŚLONY!, and reused for the rest of
         ' the run.
         If IsNothing(JK_OPT_Nieokreslony) Then
 
-            Dim Roboczy_Session_XXX = JK_OPT_Login.CreateSession
-            JK_OPT_Nieokreslony = Roboczy_Session_XXX.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
+            Dim Roboczy_Session = JK_OPT_Login.CreateSession
+            JK_OPT_Nieokreslony = Roboczy_Session.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='!NIEOKREŚLONY!'")
 
         End If
 
-        Kontrehent_Teraz = Type.GetType("CDNHeal.Kontrahent")
-        Kontrehent_Teraz = JK_OPT_Nieokreslony
+        Kontrahent_Teraz = JK_OPT_Nieokreslony
 
 
-        Kontrehent_Teraz.NipE = _NIP.Replace(" ", "").Replace("-", "").Trim
+        Kontrahent_Teraz.NipE = _NIP.Replace(" ", "").Replace("-", "").Trim
         ' A name is spread over three 50-character fields; for a 120-character name, Nazwa1 gets
         ' characters 1-50, Nazwa2 gets 51-100 and Nazwa3 gets 101-120, and text past 150
         ' characters is dropped.
-        Kontrehent_Teraz.Nazwa1 = Mid(_Nazwa.Trim, 1, 50)
-        Kontrehent_Teraz.Nazwa2 = Mid(_Nazwa.Trim, 51, 50)
-        Kontrehent_Teraz.Nazwa3 = Mid(_Nazwa.Trim, 101, 50)
+        Kontrahent_Teraz.Nazwa1 = Mid(_Nazwa.Trim, 1, 50)
+        Kontrahent_Teraz.Nazwa2 = Mid(_Nazwa.Trim, 51, 50)
+        Kontrahent_Teraz.Nazwa3 = Mid(_Nazwa.Trim, 101, 50)
 
 
         ' Only the fields written here change; when the extra address line is used, street,
         ' postcode and city keep whatever a previous call left on the shared object.
         If _czy_Dodatkowe = True Then
-            Kontrehent_Teraz.Adres.Dodatkowe = _Dodatkowe.Trim
+            Kontrahent_Teraz.Adres.Dodatkowe = _Dodatkowe.Trim
         Else
-            Kontrehent_Teraz.Adres.Ulica = _Ulica.Trim
-            Kontrehent_Teraz.Adres.KodPocztowyZKreska = _KodPocztowy.Trim
-            Kontrehent_Teraz.Adres.Miasto = _Miasto.Trim
+            Kontrahent_Teraz.Adres.Ulica = _Ulica.Trim
+            Kontrahent_Teraz.Adres.KodPocztowyZKreska = _KodPocztowy.Trim
+            Kontrahent_Teraz.Adres.Miasto = _Miasto.Trim
         End If
 
 
-        Return Kontrehent_Teraz
+        Return Kontrahent_Teraz
 
     End Function
     Public Function JK_OPT_Dodaj_KNT(ByVal _czy_Nieokreslony As Boolean, ByVal _czy_Dodatkowe As Boolean, _Dodatkowe As String, _NIP As String, _Nazwa As String, _KodPocztowy As String, _Miasto As String, _Ulica As String)
 
-        Dim Kontrehent_Teraz
-        Kontrehent_Teraz = Type.GetType("CDNHeal.Kontrahent")
+        Dim Kontrahent_Teraz
 
         If _czy_Nieokreslony = True Then
 
             Form_Status_Dodaj_Opis("#PUżyję kontrahenta: !NIEOKREŚLONY!", False)
 
-            Kontrehent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
+            Kontrahent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
 
         Else
 
@@ -339,54 +336,54 @@ Module Module_OPT
             Dim NIP As String = _NIP.Replace(" ", "").Replace("-", "").Trim
             If Not NIP = "" Then
                 Try
-                    Dim Roboczy_Session_XXX = JK_OPT_Login.CreateSession
-                    Dim Kontrehent As Object = Roboczy_Session_XXX.CreateObject("CDN.Kontrahenci")
-                    Kontrehent_Teraz = Kontrehent.addNew
+                    Dim Roboczy_Session = JK_OPT_Login.CreateSession
+                    Dim Kontrahenci As Object = Roboczy_Session.CreateObject("CDN.Kontrahenci")
+                    Kontrahent_Teraz = Kontrahenci.addNew
 
                     ' A result of 0 from SprawdzNIP is taken as an invalid tax ID.
-                    If Kontrehent_Teraz.NumerNIP.SprawdzNIP("", NIP) = 0 Then
+                    If Kontrahent_Teraz.NumerNIP.SprawdzNIP("", NIP) = 0 Then
                         Form_Status_Dodaj_Opis("#PBłędny NIP: " & NIP & " !|Akronimem kontrahenta będzie: !NIEOKREŚLONY!", False)
                         NIP = ""
-                        Kontrehent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
+                        Kontrahent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
                     Else
                         ' The acronym is set to the tax ID because the saved record is read back
                         ' below by Knt_Kod equal to the acronym.
-                        Kontrehent_Teraz.Akronim = NIP
-                        Kontrehent_Teraz.NipE = NIP
-                        Kontrehent_Teraz.Finalny = 0
-                        Kontrehent_Teraz.Nazwa1 = Mid(_Nazwa.Trim, 1, 50)
-                        Kontrehent_Teraz.Nazwa2 = Mid(_Nazwa.Trim, 51, 50)
-                        Kontrehent_Teraz.Nazwa3 = Mid(_Nazwa.Trim, 101, 50)
+                        Kontrahent_Teraz.Akronim = NIP
+                        Kontrahent_Teraz.NipE = NIP
+                        Kontrahent_Teraz.Finalny = 0
+                        Kontrahent_Teraz.Nazwa1 = Mid(_Nazwa.Trim, 1, 50)
+                        Kontrahent_Teraz.Nazwa2 = Mid(_Nazwa.Trim, 51, 50)
+                        Kontrahent_Teraz.Nazwa3 = Mid(_Nazwa.Trim, 101, 50)
 
                         If _czy_Dodatkowe = True Then
-                            Kontrehent_Teraz.Adres.Dodatkowe = _Dodatkowe.Trim
+                            Kontrahent_Teraz.Adres.Dodatkowe = _Dodatkowe.Trim
                         Else
-                            Kontrehent_Teraz.Adres.Ulica = _Ulica.Trim
-                            Kontrehent_Teraz.Adres.KodPocztowyZKreska = _KodPocztowy.Trim
-                            Kontrehent_Teraz.Adres.Miasto = _Miasto.Trim
+                            Kontrahent_Teraz.Adres.Ulica = _Ulica.Trim
+                            Kontrahent_Teraz.Adres.KodPocztowyZKreska = _KodPocztowy.Trim
+                            Kontrahent_Teraz.Adres.Miasto = _Miasto.Trim
                         End If
 
-                        Roboczy_Session_XXX.Save()
+                        Roboczy_Session.Save()
 
                         Form_Status_Dodaj_Opis("#PDodano kontrahenta: " & _Nazwa.Trim & " , NIP: " & NIP, False)
 
-                        Kontrehent_Teraz = Roboczy_Session_XXX.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & Kontrehent_Teraz.Akronim & "'")
+                        Kontrahent_Teraz = Roboczy_Session.CreateObject("CDN.Kontrahenci").Item("Knt_Kod='" & Kontrahent_Teraz.Akronim & "'")
 
                     End If
                 Catch ex As Exception
                     ' Any exception while adding, saving or reading back the customer falls back
                     ' to the generic customer.
                     Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta: " & _Nazwa.Trim & " , NIP: " & NIP & "|Użyję kontrahenta: !NIEOKREŚLONY!", False)
-                    Kontrehent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
+                    Kontrahent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
                 End Try
             Else
                 Form_Status_Dodaj_Opis("#PBłąd dodawania kontrahenta (brak NIP-u): " & _Nazwa.Trim & "|Użyję kontrahenta: !NIEOKREŚLONY!", False)
-                Kontrehent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
+                Kontrahent_Teraz = JK_OPT_Uzyj_KNT_Nieokreslony(_czy_Dodatkowe, _Dodatkowe, _NIP, _Nazwa, _KodPocztowy, _Miasto, _Ulica)
             End If
 
         End If
 
-        Return Kontrehent_Teraz
+        Return Kontrahent_Teraz
 
     End Function
 
